@@ -50,8 +50,6 @@ Public Class frmEmail2DBExchange
             WhileFilling = True
             FillTree()
             WhileFilling = False
-            TreeFolders.Enabled = True
-            btnOK.Enabled = True
         Catch
             MsgBox("Error Connecting To " & EWSUrl & vbCrLf & vbCrLf & Err.Description, MsgBoxStyle.OkCancel, "Email2DB")
             Connect = False
@@ -82,6 +80,8 @@ Public Class frmEmail2DBExchange
             If TreeFolders.Nodes.Count > 0 Then
                 TreeFolders.Nodes(0).Expand()
             End If
+            TreeFolders.Enabled = True
+            btnOK.Enabled = True
         Catch e As Independentsoft.Exchange.ServiceRequestException
             MsgBox(e.Message, MsgBoxStyle.OkOnly)
             TreeFolders.Enabled = False
