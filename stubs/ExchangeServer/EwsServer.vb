@@ -44,6 +44,8 @@ Public Class EwsServer
     Private Sub Answer(ByVal context As HttpListenerContext)
         Dim user = Authenticate(context)
         If user Is Nothing Then
+            ' The request body is left unread, so the connection can't carry another request.
+            context.Response.KeepAlive = False
             context.Response.StatusCode = 401
             context.Response.AddHeader("WWW-Authenticate", "Basic realm=""Exchange""")
         Else
