@@ -39,7 +39,7 @@ Public Class DialogTests
     Public Sub New(ByVal server As ServerFixture)
         Url = server.Url
         Dialog.EWSUrl = Url
-        ' An error shows a modal message box; this closes it, so that Show returns.
+        ' An error shows a modal message box; this closes and counts them, so that Show returns.
         AddHandler Closer.Tick, Sub()
                                     For Each other In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot Dialog).ToList()
                                         other.Close()
