@@ -56,7 +56,7 @@ Public Class Service
                 .ParentId = New FolderId(item.<t:ParentFolderId>.@Id),
                 .DisplayName = item.<t:DisplayName>.Value,
                 .FolderClass = item.<t:FolderClass>.Value,
-                .ChildFolderCount = CInt(If(item.<t:ChildFolderCount>.Value, "0"))})
+                .ChildFolderCount = CInt(item.<t:ChildFolderCount>.Value)})
         Next
         Return response
     End Function
