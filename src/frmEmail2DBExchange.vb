@@ -215,7 +215,7 @@ Public Class frmEmail2DBExchange
                 name = Mid(name, 1, t).Trim
             End If
         End If
-        SelectedFoldersXML &= "<Folder><Id>" & Node.Name & "</Id><Name>" & name & "</Name></Folder>"
+        SelectedFoldersXML &= "<Folder><Id>" & Node.Name & "</Id><Name>" & System.Security.SecurityElement.Escape(name) & "</Name></Folder>"
     End Sub
 
     Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click

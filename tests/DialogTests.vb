@@ -83,7 +83,7 @@ Public Class DialogTests
     Public Sub BrowsesOwnMailFoldersNested()
         Dim tree = Open("CONTOSO\bob", "Secret1")
         ' Calendar and Contacts are left out, and so is the mail folder below Calendar.
-        Assert.Equal({"bob", "bob\Inbox", "bob\Inbox\Customers", "bob\Inbox\Customers\Invoices (2026)", "bob\Inbox\Suppliers",
+        Assert.Equal({"bob", "bob\Inbox", "bob\Inbox\Customers", "bob\Inbox\Customers\Invoices (2026)", "bob\Inbox\Suppliers & Partners",
                       "bob\Sent Items", "bob\Archive"}, Paths(tree.Nodes))
         Assert.Equal("bob-inbox", tree.SelectedNode.Name)
         Assert.True(tree.Enabled And OKEnabled())
@@ -108,7 +108,8 @@ Public Class DialogTests
         Assert.False(tree.CheckBoxes)
         Assert.Equal("bob-suppliers", tree.SelectedNode.Name)
         Dialog.AcceptButton.PerformClick()
-        Assert.Equal("<Folder><Id>bob-suppliers</Id><Name>Inbox\Suppliers</Name></Folder>", Dialog.SelectedFoldersXML)
+        ' The name is escaped as XML text.
+        Assert.Equal("<Folder><Id>bob-suppliers</Id><Name>Inbox\Suppliers &amp; Partners</Name></Folder>", Dialog.SelectedFoldersXML)
     End Sub
 
     <Fact>
