@@ -67,6 +67,9 @@ Public Class Service
         request.Method = "POST"
         request.ContentType = "text/xml; charset=utf-8"
         request.Credentials = Credentials
+        ' Sends the credentials on the first request: without them, Mono's HttpListener answers the
+        ' 401 itself, and the retry can hang on that connection.
+        request.PreAuthenticate = True
         request.CookieContainer = CookieContainer
         Using body = request.GetRequestStream()
             envelope.Save(body)
