@@ -136,15 +136,15 @@ Public Class frmEmail2DBExchange
             If FolderName = "Working Set" Then
                 LastError = "sd"
             End If
-            Dim tart As TreeNode() = TreeFolders.Nodes.Find(ParentID, True)
+            Dim ParentNodes As TreeNode() = TreeFolders.Nodes.Find(ParentID, True)
             Dim ParentNode As TreeNode
             ' Top-level folders share a parent id that has no node. The first of them creates a
             ' root node keyed by that id, and later ones find it.
-            If tart.GetUpperBound(0) = -1 Then
+            If ParentNodes.GetUpperBound(0) = -1 Then
                 ParentNode = TreeFolders.Nodes.Add(ParentID, IIf(OtherMailbox.Length = 0, UserName, OtherMailbox))
                 ParentNode.ImageIndex = 2
             Else
-                ParentNode = tart(0)
+                ParentNode = ParentNodes(0)
                 ParentNode.ImageIndex = 1
             End If
             Dim nr As TreeNode = ParentNode.Nodes.Add(ID, FolderName)
