@@ -147,18 +147,18 @@ Public Class frmEmail2DBExchange
                 ParentNode = ParentNodes(0)
                 ParentNode.ImageIndex = 1
             End If
-            Dim nr As TreeNode = ParentNode.Nodes.Add(ID, FolderName)
+            Dim NewNode As TreeNode = ParentNode.Nodes.Add(ID, FolderName)
             ' Matches either the XML form "<Id>id</Id>" or a bare id as the whole string.
             If InStr(SelectedFoldersXML, "<Id>" & ID & "</Id>") > 0 Or SelectedFoldersXML = ID Then
                 If Not SingleSelect Then
-                    nr.Checked = True
+                    NewNode.Checked = True
                 Else
-                    TreeFolders.SelectedNode = nr
+                    TreeFolders.SelectedNode = NewNode
                 End If
                 ' In multi-select mode, the first checked folder also becomes the selected node.
-                If TreeFolders.SelectedNode Is Nothing Then TreeFolders.SelectedNode = nr
+                If TreeFolders.SelectedNode Is Nothing Then TreeFolders.SelectedNode = NewNode
             End If
-            If Mid(nr.Text.ToLower, 1, 5) = "inbox" Then InboxNode = nr
+            If Mid(NewNode.Text.ToLower, 1, 5) = "inbox" Then InboxNode = NewNode
             ' InboxNode is reset on every call, so this only falls back to an "inbox..." folder
             ' while nothing is selected yet.
             If TreeFolders.SelectedNode Is Nothing And Not InboxNode Is Nothing Then
