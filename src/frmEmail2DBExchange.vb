@@ -209,7 +209,6 @@ Public Class frmEmail2DBExchange
         p = InStr(name, "\")
         If p > 0 Then name = Mid(name, p + 1).Trim
         If Mid(name, name.Length, 1) = ")" Then
-            t = 0
             t = InStrRev(name, " (")
             If t > 0 Then
                 name = Mid(name, 1, t).Trim
